@@ -33,6 +33,7 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
         List<PublishLocation> mPublishLocations;
         ForceElevationMode mForceElevationMode;
         List<string> mAccessLists;
+        List<string> mSummaryFileNames;
         string mKeyPairPassword;
 
         Guid mCLIToken;
@@ -44,6 +45,7 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
         {
             mPublishLocations = new List<PublishLocation>();
             mAccessLists = new List<string>();
+            mSummaryFileNames = new List<string>();
             mForceElevationMode = ForceElevationMode.None;
 
             // A single argument is checked for switches so that a help switch works without the
@@ -55,7 +57,8 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
             else if (args.Length > 3)
             {
                 // Switches are parsed before the project is loaded because the key pair password
-                // is needed at load time. Non-switch arguments are ignored here, which lets a
+                // is needed at load time; summary files, which need the project, are read after
+                // the load. Non-switch arguments are ignored here, which lets a
                 // version at index 3 pass through to the checks below.
                 for (int i = 3; i < args.Length; ++i)
                 {
@@ -212,6 +215,7 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
 
             mTranslatedPlainSummaryTexts = new Dictionary<string, string>();
             mTranslatedRichSummaryTexts = new Dictionary<string, string>();
+            mSummaryFileNames.ForEach(parseSummaryFileName);
 
             // Only the project's first publish location is used. A project with none is rejected.
             if (mProject.PublishLocations.Count > 0)
@@ -340,8 +344,8 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
 
         internal bool UseAvailability
         {
-            // Only a non-Normal availability counts as given.
-            get { return mAvailability != Availability.Normal; }
+            // Only a specified availability counts as given.
+            get { return mAvailability != Availability.Unspecified; }
         }
 
         internal Availability Availability
@@ -396,7 +400,7 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
 
                     mActionTable.Add(Resources.Arg_Silent, delegate (string value) { mSilent = true; });
                     mActionTable.Add(Resources.Arg_Targets, parseTargets);
-                    mActionTable.Add(Resources.Arg_Summary, parseSummaryFileName);
+                    mActionTable.Add(Resources.Arg_Summary, delegate (string value) { mSummaryFileNames.Add(value); });
                     mActionTable.Add(Resources.Arg_CustomData, parseCustomDataFileName);
                     mActionTable.Add(Resources.Arg_Availability, parseAvailability);
                     mActionTable.Add(Resources.Arg_ActionBaseDirectory, parseActionBaseDirectory);

@@ -138,10 +138,10 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
                 }
 
                 Version? updateVersion;
-                // In Manual mode the version set from the arguments is passed through taskData as
+                // In Direct mode the version set from the arguments is passed through taskData as
                 // "UpdateVersion". Otherwise SetUpdateVersionTask must work it out before the
                 // build task runs.
-                if (data.Project.PublishVersionMode == PublishVersionMode.Manual)
+                if (data.Project.PublishVersionMode == PublishVersionMode.Direct)
                 {
                     updateVersion = data.Project.PublishVersion;
                 }
@@ -153,9 +153,9 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
 
                 if (data.Project.TargetMode == UpdateTargetMode.LastPublishedUpdate)
                 {
-                    // The list is sized to the number of publish locations and handed to the
-                    // target task together with the project's test flag.
-                    List<PublishLocation> publishLocations = new(data.Project.PublishLocations.Count);
+                    // The project's publish locations are handed to the target task together with
+                    // the project's test flag.
+                    List<PublishLocation> publishLocations = new(data.Project.PublishLocations);
                     tasks.Add(new SetTargetToLastPublishedVersionTask(publishLocations, data.Project.IsTest));
                 }
 
@@ -190,20 +190,21 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
 
                 BuiltUpdateInfo? updateInfo = null;
                 byte[]? buildProjectCopy = null;
-                // The log is written only when the build produced BuiltUpdateInfo. This still
-                // happens when a later task such as publishing failed, because the error is
-                // rethrown only after the log has been uploaded.
-                if (taskData.ContainsKey("BuiltUpdateInfo"))
+                // The log is written when the build produced BuiltUpdateInfo or a task failed, so a
+                // failed build still leaves its log: the error is rethrown only after the log has
+                // been uploaded.
+                if (taskData.TryGetValue("BuiltUpdateInfo", out object? builtUpdate) || (error is not null))
                 {
-                    updateInfo = taskData["BuiltUpdateInfo"] as BuiltUpdateInfo;
+                    updateInfo = builtUpdate as BuiltUpdateInfo;
                     if (taskData.ContainsKey("ProjectCopyData"))
                     {
                         buildProjectCopy = taskData["ProjectCopyData"] as byte[];
                     }
 
 
-                    // The log entry's id.
-                    ProjectLogEntryId logId = new(updateInfo.Update.Version, updateInfo.Update.PostedDateUtc, updateInfo.Update.Signature);
+                    // The log entry's id; a build that failed before the update was built has no
+                    // signature.
+                    ProjectLogEntryId logId = new(updateInfo?.Update.Version ?? updateVersion, updateInfo?.Update.PostedDateUtc ?? DateTime.UtcNow, updateInfo?.Update.Signature);
 
                     // Log the results.
                     StringBuilder logResultBuffer = new();
@@ -335,9 +336,9 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
 
 
             // Version
-            if (data.Project.PublishVersionMode == PublishVersionMode.Manual)
+            if (data.Project.PublishVersionMode == PublishVersionMode.Direct)
             {
-                // The argument version is applied only in Manual mode. In other modes the
+                // The argument version is applied only in Direct mode. In other modes the
                 // project's version setting is left as it is.
                 data.Project.PublishVersion = data.UpdateVersion;
                 this.writeLine(string.Format(CultureInfo.CurrentCulture, CmdResources.SetProperty_Version, data.UpdateVersion));
@@ -447,15 +448,15 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
             
 
             // Force Elevation
-            if (data.ForceElevationMode == ForceElevationMode.ForcedUnelevated)
+            if (data.ForceElevationMode == ForceElevationMode.Application)
             {
                 this.writeLine(CmdResources.ForceElevationLog_None);
             }
-            else if (data.ForceElevationMode == ForceElevationMode.ForceElevatedByUac)
+            else if (data.ForceElevationMode == ForceElevationMode.ApplicationElevated)
             {
                 this.writeLine(CmdResources.ForceElevationLog_Uac);
             }
-            else if (data.ForceElevationMode == ForceElevationMode.ForceElevatedByService)
+            else if (data.ForceElevationMode == ForceElevationMode.Service)
             {
                 this.writeLine(CmdResources.ForceElevationLog_Service);
             }
