@@ -41,9 +41,14 @@ namespace Ralbevio.AppLife.Update
             return File.OpenRead(Path.Combine(location, name));
         }
 
-        /// <summary>Reads the list of an update location.</summary>
+        /// <summary>Reads the list of an update location; a folder without one has nothing published.</summary>
         public static UpdateList Read(string location)
         {
+            if (Directory.Exists(location) && !File.Exists(Path.Combine(location, FileName)))
+            {
+                return new UpdateList();
+            }
+
             using Stream stream = OpenFile(location, FileName);
             return Read(stream);
         }

@@ -26,12 +26,14 @@ Public Class FormsTests
     End Sub
 
     <Theory>
-    <InlineData("1.0.0.0", "Update to version 1.1.0.0 was found.", True, True)>
-    <InlineData("1.1.0.0", "No update was found.", False, True)>
-    <InlineData("1.0.0.5", "No update was found.", False, True)>
-    <InlineData(Nothing, "An error occurred.", False, False)>
-    Public Sub CheckForUpdatesShowsWhatItFound(version As String, text As String, download As Boolean, details As Boolean)
-        Dim controller = NewController(If(version Is Nothing, Path.Combine(Updates, "missing"), Updates), If(version, "1.0.0.0"))
+    <InlineData("Custom Forms Updates", "1.0.0.0", "Update to version 1.1.0.0 was found.", True, True)>
+    <InlineData("Custom Forms Updates", "1.1.0.0", "No update was found.", False, True)>
+    <InlineData("Custom Forms Updates", "1.0.0.5", "No update was found.", False, True)>
+    <InlineData("empty", "1.0.0.0", "No update was found.", False, True)>
+    <InlineData("missing", "1.0.0.0", "An error occurred.", False, False)>
+    Public Sub CheckForUpdatesShowsWhatItFound(folder As String, version As String, text As String, download As Boolean, details As Boolean)
+        Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "empty"))
+        Dim controller = NewController(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, folder), version)
         Using form = Check(controller)
             Assert.Equal(text, form.Controls("informationLabel").Text)
             Assert.Equal(download, form.Controls("downloadButton").Enabled)
@@ -109,25 +111,22 @@ Public Class FormsTests
     End Function
 
     Private Shared Function Check(controller As UpdateController) As Form
-        Dim form As New CustomForms.CheckForUpdatesForm(controller)
-        form.Show()
-        WaitFor(controller)
-        Return form
+        Return ShownWhenDone(New CustomForms.CheckForUpdatesForm(controller), controller)
     End Function
 
     Private Shared Function Download(controller As UpdateController) As Form
-        Dim form As New CustomForms.DownloadUpdateForm(controller)
-        form.Show()
-        WaitFor(controller)
-        Return form
+        Return ShownWhenDone(New CustomForms.DownloadUpdateForm(controller), controller)
     End Function
 
-    Private Shared Sub WaitFor(controller As UpdateController)
+    ''' <summary>Shows the form, which has started the controller's work, and returns once that work has ended.</summary>
+    Private Shared Function ShownWhenDone(form As Form, controller As UpdateController) As Form
+        form.Show()
         Do While controller.IsBusy
             Application.DoEvents()
             Thread.Sleep(10)
         Loop
-    End Sub
+        Return form
+    End Function
 
     Private Shared Sub Click(form As Form, button As String)
         CType(form.Controls(button), Button).PerformClick()

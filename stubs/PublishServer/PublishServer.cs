@@ -153,8 +153,7 @@ namespace PublishServer
         private static void publish(string application, UpdateList posted, string access)
         {
             string updates = Path.Combine(application, "Updates");
-            string listFile = Path.Combine(updates, UpdateList.FileName);
-            UpdateList list = File.Exists(listFile) ? UpdateList.Read(updates) : new UpdateList();
+            UpdateList list = UpdateList.Read(updates);
             foreach (UpdateInfo update in posted.Updates)
             {
                 if (!File.Exists(Path.Combine(updates, Path.GetFileName(update.Package))))
@@ -167,7 +166,7 @@ namespace PublishServer
                 File.WriteAllText(Path.Combine(application, update.Version + ".access"), (access ?? string.Empty).Replace(';', '\n'));
             }
 
-            using Stream stream = File.Create(listFile);
+            using Stream stream = File.Create(Path.Combine(updates, UpdateList.FileName));
             list.Write(stream);
         }
 
