@@ -7,15 +7,13 @@ namespace MakeUpdateCmd.Tests
 {
     public class CommandLineTests : IClassFixture<ServerFixture>
     {
-        private const string Files = "<ActionList Name='Main'><Action Type='ReplaceFilesAction'><Setting Name='Files'>app.txt</Setting></Action></ActionList>";
+        private const string Files = ServerFixture.Files;
         private readonly ServerFixture mServer;
-        private readonly string mFolder;
+        private readonly string mFolder = ServerFixture.NewFolder();
 
         public CommandLineTests(ServerFixture server)
         {
             mServer = server;
-            mFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName;
-            File.WriteAllText(Path.Combine(mFolder, "app.txt"), "new file");
         }
 
         [Theory]

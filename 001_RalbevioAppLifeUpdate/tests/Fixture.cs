@@ -16,6 +16,8 @@ namespace MakeUpdateCmd.Tests
     /// <summary>The publishing server replacement on a free loopback port, and projects put on it.</summary>
     public sealed class ServerFixture : IDisposable
     {
+        /// <summary>An action list that puts app.txt, from the action base directory, into the update.</summary>
+        internal const string Files = "<ActionList Name='Main'><Action Type='ReplaceFilesAction'><Setting Name='Files'>app.txt</Setting></Action></ActionList>";
         internal static readonly Guid Token = Guid.NewGuid();
         private readonly PublishServer.PublishServer mServer;
 
@@ -75,6 +77,14 @@ namespace MakeUpdateCmd.Tests
         internal static (int ExitCode, string Output) Build(Guid app, params string[] switches)
         {
             return Run(new[] { app.ToString(), "alice", Token.ToString() }.Concat(switches).ToArray());
+        }
+
+        /// <summary>A new folder holding app.txt.</summary>
+        internal static string NewFolder()
+        {
+            string folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName;
+            File.WriteAllText(Path.Combine(folder, "app.txt"), "new file");
+            return folder;
         }
 
         public void Dispose()
