@@ -279,11 +279,12 @@ namespace Ralbevio.AppLife.Update
                     if (type.Assembly != typeof(UpdateAction).Assembly)
                     {
                         string assemblyEntry = "assemblies/" + Path.GetFileName(type.Assembly.Location);
-                        element.SetAttributeValue("Assembly", assemblyEntry);
-                        if (package.GetEntry(assemblyEntry) is null)
+                        if (!manifest.Elements().Any(e => (string)e.Attribute("Assembly") == assemblyEntry))
                         {
                             package.CreateEntryFromFile(type.Assembly.Location, assemblyEntry);
                         }
+
+                        element.SetAttributeValue("Assembly", assemblyEntry);
                     }
 
                     action.Build(package, manifest.Elements().Count() + "/", baseDirectory);

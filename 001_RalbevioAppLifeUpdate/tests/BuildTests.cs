@@ -99,6 +99,10 @@ namespace MakeUpdateCmd.Tests
         public void LastTargetIsTheLastPublishedUpdateAndSilentPrintsNothing()
         {
             Guid app = mServer.Put(Files + "<ActionBaseDirectory>" + mFolder + "</ActionBaseDirectory>");
+            Assert.Equal(0, ServerFixture.Build(app, "0.9", "/availability:test").ExitCode);
+            var (failedExitCode, failedOutput) = ServerFixture.Build(app, "1.0", "/targets:last");
+            Assert.Equal(1, failedExitCode);
+            Assert.Contains("ERROR: No published update was found to target.", failedOutput);
             Assert.Equal((0, string.Empty), ServerFixture.Build(app, "1.0", "/silent"));
 
             var (exitCode, output) = ServerFixture.Build(app, "1.1", "/targets:last");
@@ -106,6 +110,19 @@ namespace MakeUpdateCmd.Tests
             Assert.Equal(0, exitCode);
             Assert.Contains("Set target to the last published update", output);
             Assert.Equal("1.0", Assert.Single(published(app).Updates.Single(u => u.Version == new Version(1, 1)).Targets).Text);
+        }
+
+        [Fact]
+        public void CustomActionTravelsWithItsAssembly()
+        {
+            string customActions = Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CustomActions")).FullName;
+            File.Copy(GetType().Assembly.Location, Path.Combine(customActions, "Marker.dll"), true);
+            Guid app = mServer.Put("<ActionList Name='Main'><Action Type='MakeUpdateCmd.Tests.MarkerAction'><Setting Name='Text'>custom</Setting></Action></ActionList>");
+
+            Assert.Equal(0, ServerFixture.Build(app, "1.0").ExitCode);
+
+            UpdatePackage.Apply(Path.Combine(updates(app), "1.0.zip"), mFolder);
+            Assert.Equal("custom", File.ReadAllText(Path.Combine(mFolder, "marker.txt")));
         }
 
         [Fact]
@@ -157,6 +174,15 @@ namespace MakeUpdateCmd.Tests
         {
             using ZipArchive zip = ZipFile.OpenRead(Path.Combine(mServer.Data, app.ToString(), "Project.aupl"));
             return string.Concat(zip.Entries.Where(e => e.Name == "Log.txt").Select(e => new StreamReader(e.Open(), Encoding.UTF8).ReadToEnd()));
+        }
+    }
+
+    /// <summary>A custom action: writes its Text setting to marker.txt.</summary>
+    public class MarkerAction : UpdateAction
+    {
+        public override void Apply(ZipArchive package, string prefix, string applicationDirectory)
+        {
+            File.WriteAllText(Path.Combine(applicationDirectory, "marker.txt"), Settings["Text"]);
         }
     }
 }
