@@ -106,7 +106,7 @@ namespace PublishServer
                             File.WriteAllBytes(Path.Combine(updates, Path.GetFileName(query["name"])), request);
                             break;
                         case "POST publish":
-                            publish(application, UpdateList.Read(new MemoryStream(request)), query["access"]);
+                            publish(application, updates, UpdateList.Read(new MemoryStream(request)), query["access"]);
                             break;
                         default:
                             status = 404;
@@ -150,9 +150,8 @@ namespace PublishServer
         }
 
         /// <summary>Adds the posted updates, whose packages were uploaded before, to the application's update location.</summary>
-        private static void publish(string application, UpdateList posted, string access)
+        private static void publish(string application, string updates, UpdateList posted, string access)
         {
-            string updates = Path.Combine(application, "Updates");
             UpdateList list = UpdateList.Read(updates);
             foreach (UpdateInfo update in posted.Updates)
             {
