@@ -154,7 +154,7 @@ namespace MakeUpdateCmd.Tests
         }
 
         [Fact]
-        public void FailingPreBuildScriptStopsTheBuildAndItsErrorIsLogged()
+        public void FailingPreBuildScriptExitsWithItsErrorAndNothingIsPublishedOrLogged()
         {
             Guid app = mServer.Put(Files + "<PreBuildScript>echo preparing; exit 3</PreBuildScript>");
 
@@ -162,8 +162,8 @@ namespace MakeUpdateCmd.Tests
 
             Assert.Equal(1, exitCode);
             Assert.Contains("Error: Run pre-build script: the script exited with code 3.", output);
-            Assert.Contains("  preparing" + Environment.NewLine + "  ERROR: Run pre-build script: the script exited with code 3.", uploadedLog(app));
             Assert.False(Directory.Exists(updates(app)));
+            Assert.False(File.Exists(Path.Combine(mServer.Data, app.ToString(), "Project.aupl")));
         }
 
         private string updates(Guid app) => Path.Combine(mServer.Data, app.ToString(), "Updates");

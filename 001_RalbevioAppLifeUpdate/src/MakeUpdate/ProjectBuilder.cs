@@ -190,21 +190,20 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
 
                 BuiltUpdateInfo? updateInfo = null;
                 byte[]? buildProjectCopy = null;
-                // The log is written when the build produced BuiltUpdateInfo or a task failed, so a
-                // failed build still leaves its log: the error is rethrown only after the log has
-                // been uploaded.
-                if (taskData.TryGetValue("BuiltUpdateInfo", out object? builtUpdate) || (error is not null))
+                // The log is written only when the build produced BuiltUpdateInfo. This still
+                // happens when a later task such as publishing failed, because the error is
+                // rethrown only after the log has been uploaded.
+                if (taskData.ContainsKey("BuiltUpdateInfo"))
                 {
-                    updateInfo = builtUpdate as BuiltUpdateInfo;
+                    updateInfo = taskData["BuiltUpdateInfo"] as BuiltUpdateInfo;
                     if (taskData.ContainsKey("ProjectCopyData"))
                     {
                         buildProjectCopy = taskData["ProjectCopyData"] as byte[];
                     }
 
 
-                    // The log entry's id; a build that failed before the update was built has no
-                    // signature.
-                    ProjectLogEntryId logId = new(updateInfo?.Update.Version ?? updateVersion, updateInfo?.Update.PostedDateUtc ?? DateTime.UtcNow, updateInfo?.Update.Signature);
+                    // The log entry's id.
+                    ProjectLogEntryId logId = new(updateInfo.Update.Version, updateInfo.Update.PostedDateUtc, updateInfo.Update.Signature);
 
                     // Log the results.
                     StringBuilder logResultBuffer = new();

@@ -368,7 +368,7 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
         {
             mArchive ??= ZipFile.Open(mPath, ZipArchiveMode.Update);
             write(id + "/Log.txt", Encoding.UTF8.GetBytes(log));
-            write(id + "/Signature.txt", Encoding.UTF8.GetBytes(id.Signature ?? string.Empty));
+            write(id + "/Signature.txt", Encoding.UTF8.GetBytes(id.Signature));
             if (projectCopy is not null)
             {
                 write(id + "/Project.aup", projectCopy);
