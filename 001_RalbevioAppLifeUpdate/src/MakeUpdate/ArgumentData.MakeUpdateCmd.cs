@@ -740,11 +740,16 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
         /// <summary>
         /// Tokens are split on comma, semicolon or space, with empty entries dropped. Example:
         /// "1.0, &gt;=2.1" gives 1.0 exact and 2.1 minimum. Each call replaces earlier targets, and
-        /// the raw text is kept for output.
+        /// the raw text is kept for output. A missing value, or one with no tokens, is a command-line
+        /// error.
         /// </summary>
         private void parseTargets(string value)
         {
-            string[] tokens = value.Split(new char[] { ',', ';', ' ' }, StringSplitOptions.RemoveEmptyEntries);
+            string[] tokens = (value ?? string.Empty).Split(new char[] { ',', ';', ' ' }, StringSplitOptions.RemoveEmptyEntries);
+            if (tokens.Length == 0)
+            {
+                throw new CommandLineException(string.Format(CultureInfo.CurrentCulture, Resources.ArgumentException_InvalidTargetVersion, value));
+            }
             mTargets = new TargetVersion[tokens.Length];
             mTargetsText = value;
 
@@ -882,8 +887,8 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
         private void parseAccessList(string value)
         {
             // Entries build up across repeated switches. Example: "'a', b;c" adds a, b and c, with
-            // quotes and spaces trimmed.
-            string[] emailAddresses = value.Split(new char[] { ',', ';' }, StringSplitOptions.RemoveEmptyEntries);
+            // quotes and spaces trimmed. A switch without a value adds nothing.
+            string[] emailAddresses = (value ?? string.Empty).Split(new char[] { ',', ';' }, StringSplitOptions.RemoveEmptyEntries);
             foreach (string user in emailAddresses)
             {
                 mAccessLists.Add(user.Trim(new char[] { '\'', ' ' }));
