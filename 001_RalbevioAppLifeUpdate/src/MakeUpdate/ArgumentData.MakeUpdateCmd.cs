@@ -107,8 +107,8 @@ namespace Ralbevio.AppLife.Update.MakeUpdate
             // CommandLineException.
             mApplicationId = Guid.Parse(strAppId);
             mCLIToken = Guid.Parse(strCLIToken);
-            Ralbevio.AppLife.Update.MakeUpdate.ServerLoginManager.BuilderServer = new AppLifeServer(Ralbevio.AppLife.Update.MakeUpdate.ServerLoginManager.PUBLISHLOCATION, UserPreferences.GetUserPreferences().WebProxy);
-            var serverResponse = Ralbevio.AppLife.Update.MakeUpdate.ServerLoginManager.BuilderServer.GetProjectForCLI(mApplicationId, mUsername, mCLIToken);
+            ServerLoginManager.BuilderServer = new AppLifeServer(ServerLoginManager.PUBLISHLOCATION, UserPreferences.GetUserPreferences().WebProxy);
+            var serverResponse = ServerLoginManager.BuilderServer.GetProjectForCLI(mApplicationId, mUsername, mCLIToken);
             // The server result is taken as a local file path. An empty result or a file that does
             // not exist stops processing before any project loading.
             if (string.IsNullOrEmpty(serverResponse.Result) || !File.Exists(serverResponse.Result))
